@@ -71,9 +71,11 @@ Imports Microsoft.Win32
         objregkey = Registry.LocalMachine
         obj_keych = objregkey.CreateSubKey("SOFTWARE").CreateSubKey("Microsoft").CreateSubKey("MSDDP")
         obj_keych.SetValue(strBranch, strValue)
+        obj_keych.Close()
         'also write to subkey SMSWiZ
         obj_keych = objregkey.CreateSubKey("SOFTWARE").CreateSubKey("SMSWiZ")
         obj_keych.SetValue(strBranch, strValue)
+        obj_keych.Close()
     End Sub
 
     Private Function ReadProgRegistry(ByVal strBranch As String) As String
