@@ -291,9 +291,9 @@ Public Class BitBlitter
         Dim SourceHDC = SourceGraphics.GetHdc
 
         If Transparent Then
-            TransparentBlt(TargetHDC, 0, 0, width, Height, SourceHDC.ToInt32, 0, 0, TargetWidth, TargetHeight, TransparentColor)
+            MyBitBlt = TransparentBlt(TargetHDC, 0, 0, TargetWidth, TargetHeight, SourceHDC.ToInt32, 0, 0, width, Height, TransparentColor)
         Else
-            BitBlt(TargetHDC, 0, 0, width, Height, SourceHDC.ToInt32, 0, 0, 13369376)
+            MyBitBlt = BitBlt(TargetHDC, 0, 0, width, Height, SourceHDC.ToInt32, 0, 0, 13369376)
         End If
 
         SourceGraphics.ReleaseHdc(SourceHDC)
@@ -306,7 +306,7 @@ Public Class BitBlitter
         If (TargetHeight = 0) Then TargetHeight = Height
 
         If Transparent Then
-            Return TransparentBlt(TargetHDC, TargetPosX, TargetPosY, width, Height, SourceHDC, SourcePosX, SourcePosY, TargetWidth, TargetHeight, TransparentColor)
+            Return TransparentBlt(TargetHDC, TargetPosX, TargetPosY, TargetWidth, TargetHeight, SourceHDC, SourcePosX, SourcePosY, width, Height, TransparentColor)
         Else
             Return BitBlt(TargetHDC, TargetPosX, TargetPosY, width, Height, SourceHDC, SourcePosX, SourcePosY, 13369376)
         End If
