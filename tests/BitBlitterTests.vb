@@ -19,6 +19,14 @@ Public Class BitBlitterTests
         Return Img
     End Function
 
+    ''' <summary>A BitBlitter filled from Picture with CopyFromImage.</summary>
+    Private Shared Function Loaded(g As Graphics) As BitBlitter
+        Loaded = New BitBlitter
+        Using Img = Picture()
+            Loaded.CopyFromImage(Img, New Rectangle(0, 0, 3, 2), g)
+        End Using
+    End Function
+
     Private Shared Function Canvas(Background As Color) As Bitmap
         Dim Target As New Bitmap(10, 10)
         Using g = Graphics.FromImage(Target)
@@ -43,8 +51,7 @@ Public Class BitBlitterTests
 
     <Fact>
     Public Sub CopyFromImageThenPasteDrawsTheImage()
-        Using Img = Picture(), Target = Canvas(Color.White), g = Graphics.FromImage(Target), B As New BitBlitter
-            B.CopyFromImage(Img, New Rectangle(0, 0, 3, 2), g)
+        Using Target = Canvas(Color.White), g = Graphics.FromImage(Target), B = Loaded(g)
             Assert.True(B.Paste(g, 2, 1))
             AssertColor(Color.Red, Target.GetPixel(2, 1))
             AssertColor(Color.Magenta, Target.GetPixel(3, 1))
@@ -55,8 +62,7 @@ Public Class BitBlitterTests
 
     <Fact>
     Public Sub TransparentPasteLeavesTheKeyColoursPixels()
-        Using Img = Picture(), Target = Canvas(Color.Yellow), g = Graphics.FromImage(Target), B As New BitBlitter
-            B.CopyFromImage(Img, New Rectangle(0, 0, 3, 2), g)
+        Using Target = Canvas(Color.Yellow), g = Graphics.FromImage(Target), B = Loaded(g)
             Assert.True(B.Paste(g, 0, 0, True, Key))
             AssertColor(Color.Red, Target.GetPixel(0, 0))
             AssertColor(Color.Yellow, Target.GetPixel(1, 0))
@@ -66,8 +72,7 @@ Public Class BitBlitterTests
 
     <Fact>
     Public Sub StretchedPasteFillsTheTargetSize()
-        Using Img = Picture(), Target = Canvas(Color.Yellow), g = Graphics.FromImage(Target), B As New BitBlitter
-            B.CopyFromImage(Img, New Rectangle(0, 0, 3, 2), g)
+        Using Target = Canvas(Color.Yellow), g = Graphics.FromImage(Target), B = Loaded(g)
             Dim Hdc = g.GetHdc
             Assert.True(B.Paste(Hdc, 1, 1, 3, 2, 6, 4, True, Key))
             g.ReleaseHdc(Hdc)
