@@ -55,6 +55,12 @@ static HDC widen(int narrow)
 	return (HDC)(((uintptr_t)any & ~(uintptr_t)0xFFFFFFFF) | (uint32_t)narrow);
 }
 
+/* Turns a COLORREF (0x00BBGGRR) into the colour bits of an ARGB (0x..RRGGBB), and back. */
+static uint32_t swap_red_blue(uint32_t c)
+{
+	return (c >> 16 & 0xFF) | (c & 0xFF00) | (c & 0xFF) << 16;
+}
+
 static MemDC *find(HDC dc)
 {
 	for (int i = 0; i < SLOTS; i++)
@@ -161,7 +167,8 @@ BOOL BitBlt(int dest, int x, int y, int w, int h, int src, int xs, int ys, int r
 BOOL TransparentBlt(int dest, int xd, int yd, int wd, int hd, int src, int xs, int ys, int ws, int hs, uint32_t crTransparent)
 {
 	void *part = NULL, *pg = NULL, *out = NULL, *target = NULL;
-	uint32_t key = (crTransparent & 0xFF) << 16 | (crTransparent & 0xFF00) | (crTransparent >> 16 & 0xFF), argb;
+	HDC dest_dc = widen(dest);
+	uint32_t key = swap_red_blue(crTransparent), argb;
 	BOOL ok = ws > 0 && hs > 0 && wd > 0 && hd > 0
 		&& GdipCreateBitmapFromScan0(ws, hs, 0, FORMAT_32BPP_ARGB, NULL, &part) == 0
 		&& GdipGetImageGraphicsContext(part, &pg) == 0
@@ -171,7 +178,7 @@ BOOL TransparentBlt(int dest, int xd, int yd, int wd, int hd, int src, int xs, i
 		for (int x = 0; x < wd; x++)
 			if (GdipBitmapGetPixel(part, x * ws / wd, y * hs / hd, &argb) == 0 && (argb & 0xFFFFFF) != key)
 				GdipBitmapSetPixel(out, x, y, argb);
-	ok = ok && widen(dest) && GdipCreateFromHDC(widen(dest), &target) == 0
+	ok = ok && dest_dc && GdipCreateFromHDC(dest_dc, &target) == 0
 		&& GdipDrawImageRectI(target, out, xd, yd, wd, hd) == 0;
 	if (target)
 		GdipDeleteGraphics(target);
@@ -191,5 +198,5 @@ int GetPixel(int hdc, int x, int y)
 	uint32_t argb;
 	if (!m || GdipBitmapGetPixel(m->selected, x, y, &argb) != 0)
 		return -1;
-	return (argb >> 16 & 0xFF) | (argb & 0xFF00) | (argb & 0xFF) << 16;
+	return swap_red_blue(argb);
 }
