@@ -293,7 +293,7 @@ Public Class BitBlitter
         If Transparent Then
             MyBitBlt = TransparentBlt(TargetHDC, 0, 0, TargetWidth, TargetHeight, SourceHDC.ToInt32, 0, 0, width, Height, TransparentColor)
         Else
-            MyBitBlt = BitBlt(TargetHDC, 0, 0, width, Height, SourceHDC.ToInt32, 0, 0, 13369376)
+            MyBitBlt = BitBlt(TargetHDC, 0, 0, width, Height, SourceHDC.ToInt32, 0, 0, CopyPixelOperation.SourceCopy)
         End If
 
         SourceGraphics.ReleaseHdc(SourceHDC)
@@ -308,7 +308,7 @@ Public Class BitBlitter
         If Transparent Then
             Return TransparentBlt(TargetHDC, TargetPosX, TargetPosY, TargetWidth, TargetHeight, SourceHDC, SourcePosX, SourcePosY, width, Height, TransparentColor)
         Else
-            Return BitBlt(TargetHDC, TargetPosX, TargetPosY, width, Height, SourceHDC, SourcePosX, SourcePosY, 13369376)
+            Return BitBlt(TargetHDC, TargetPosX, TargetPosY, width, Height, SourceHDC, SourcePosX, SourcePosY, CopyPixelOperation.SourceCopy)
         End If
     End Function
 
