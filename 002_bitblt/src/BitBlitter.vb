@@ -214,9 +214,9 @@ Public Class BitBlitter
             MemHBitmap = MemBitmap.GetHbitmap
             OldHbitmap = SelectObject(MemHDC, MemHBitmap)
 
-            Dim g2 = Graphics.FromHdc(MemHDC)
-            g2.DrawImage(ImageObj, 0, 0)
-            g2.Dispose()
+            Dim MemGraphics = Graphics.FromHdc(MemHDC)
+            MemGraphics.DrawImage(ImageObj, 0, 0)
+            MemGraphics.Dispose()
 
             FullBitmap.Dispose()
 
